@@ -11,7 +11,7 @@ Module Main
     Private server_ip As Object = "203.0.113.10"
     Private port As Object = 10
 
-    <STAThread()> Public Sub c()
+    <STAThread()> Public Sub Main()
         Console.WriteLine("Nightfire Voice")
         Console.WriteLine()
         Console.Write("Server or Client: ")

@@ -56,6 +56,7 @@ Public Class VoiceServer
             Else
                 BroadcastUsers()
             End If
+            client.lastrecv_packetno = packetcapsule.packet.packetno
 
             buffer_receive.Enqueue(packetcapsule)
             ProcessPacket()
@@ -144,7 +145,7 @@ e:
         Select Case command_subject
             Case "channel"
                 command_param_0 = command_param_0.Trim.ToLower
-                If client.current_channel <> command_param_0 Then 'it moved channels
+                If client.current_channel Is Nothing OrElse client.current_channel <> command_param_0 Then 'it moved channels
                     RemoveClientFromMixer(clientkey) 'free his mixer channel so other users can use it
                     client.current_channel = command_param_0
                 End If
@@ -254,7 +255,6 @@ e:
             newjoin = True
         Else
             Dim client As sClient_t = client_table(clientkey)
-            client.lastrecv_packetno = capsule.packet.packetno
             client.lastrecv_time = capsule.timestamp
             client = Nothing
         End If
