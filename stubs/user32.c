@@ -1,5 +1,5 @@
 /* Stand-in for Windows' user32.dll: GetAsyncKeyState for End and left-ctrl, read from the X display's keyboard.
-   0x8000 while the key is down, and as on Windows bit 1 when it was pressed since the last call, so that a short
+   0x8000 while the key is down, and as on Windows the low bit (1) when it was pressed since the last call, so that a short
    press is not missed; 0 when there is no display. A thread watches the keyboard each millisecond. */
 #include <pthread.h>
 #include <unistd.h>
