@@ -1,6 +1,5 @@
 ' Stand-in for NAudio.WinMM's WaveInEvent: input device N is the file wavein<N>.wav of the working folder
 ' (16-bit 48 kHz mono; silence where there is none), played in real time, one DataAvailable each BufferMilliseconds.
-Imports System.IO
 Imports System.Threading
 
 Namespace NAudio.Wave
