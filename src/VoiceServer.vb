@@ -32,6 +32,7 @@ Public Class VoiceServer
         On Error GoTo e
         Dim from As New System.Net.IPEndPoint(IPAddress.Any, 0)
 
+n:
         While True
             Dim packetcapsule As New sIncomingPacket_t
             Dim data_raw As Byte() = udp.Receive(packetcapsule.from)
@@ -43,26 +44,28 @@ Public Class VoiceServer
             packetcapsule.packet = New sVoicePacket_t(data_raw)
             packetcapsule.timestamp = CurrentTime()
 
-            Dim client_newjoin As Boolean = ClientPing(packetcapsule.from.ToString, packetcapsule)
-            client = client_table(packetcapsule.from.ToString)
+            SyncLock client_table 'the cleanup timer walks the same tables
+                Dim client_newjoin As Boolean = ClientPing(packetcapsule.from.ToString, packetcapsule)
+                client = client_table(packetcapsule.from.ToString)
 
-            Dim client_lostpacket As Boolean = False
+                Dim client_lostpacket As Boolean = False
 
-            If Not client_newjoin Then 'check for packet loss
-                If packetcapsule.packet.packetno - client.lastrecv_packetno > 1 Then
-                    client_lostpacket = True
-                    Console.WriteLine("Packet lost")
+                If Not client_newjoin Then 'check for packet loss
+                    If packetcapsule.packet.packetno - client.lastrecv_packetno > 1 Then
+                        client_lostpacket = True
+                        Console.WriteLine("Packet lost")
+                    End If
+                Else
+                    BroadcastUsers()
                 End If
-            Else
-                BroadcastUsers()
-            End If
-            client.lastrecv_packetno = packetcapsule.packet.packetno
+                client.lastrecv_packetno = packetcapsule.packet.packetno
 
-            buffer_receive.Enqueue(packetcapsule)
-            ProcessPacket()
+                buffer_receive.Enqueue(packetcapsule)
+                ProcessPacket()
+            End SyncLock
         End While
 e:
-        Resume Next
+        Resume n 'drop the datagram that failed, and wait for the next
     End Sub
 
     Private Sub ProcessPacket()
@@ -278,32 +281,34 @@ e:
     End Function
 
     Private Sub cleanup_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles cleanup.Elapsed
-        Dim now As Double = CurrentTime()
-        Dim removearray As New List(Of String)
+        SyncLock client_table
+            Dim now As Double = CurrentTime()
+            Dim removearray As New List(Of String)
 
-        For Each kvp As KeyValuePair(Of String, sClient_t) In client_table
-            If now - kvp.Value.lastrecv_time > 2 Then
-                removearray.Add(kvp.Key)
-            End If
-        Next
+            For Each kvp As KeyValuePair(Of String, sClient_t) In client_table
+                If now - kvp.Value.lastrecv_time > 2 Then
+                    removearray.Add(kvp.Key)
+                End If
+            Next
 
-        For Each key As String In removearray
-            RemoveClient(key)
-        Next
+            For Each key As String In removearray
+                RemoveClient(key)
+            Next
 
-        removearray.Clear()
+            removearray.Clear()
 
-        For Each kvp As KeyValuePair(Of String, sChannel_t) In channel_table
-            If now - kvp.Value.last_ping > 2 Then
-                removearray.Add(kvp.Key)
-            End If
-        Next
+            For Each kvp As KeyValuePair(Of String, sChannel_t) In channel_table
+                If now - kvp.Value.last_ping > 2 Then
+                    removearray.Add(kvp.Key)
+                End If
+            Next
 
-        For Each key As String In removearray
-            channel_table.Remove(key)
-        Next
+            For Each key As String In removearray
+                channel_table.Remove(key)
+            Next
 
-        BroadcastUsers()
+            BroadcastUsers()
+        End SyncLock
     End Sub
 
     Private Function TryDequeue(ByRef queue As Queue(Of String))
