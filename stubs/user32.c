@@ -1,6 +1,7 @@
 /* Stand-in for Windows' user32.dll: GetAsyncKeyState for End and left-ctrl, read from the X display's keyboard.
    0x8000 while the key is down, and as on Windows the low bit (1) when it was pressed since the last call, so that a short
-   press is not missed; 0 when there is no display. A thread watches the keyboard each millisecond. */
+   press is not missed; 0 when there is no display. A thread watches the keyboard each millisecond until the process ends;
+   the library is linked with -z nodelete, so that Mono's unloading at exit does not pull the code from under that thread. */
 #include <pthread.h>
 #include <unistd.h>
 #include <X11/Xlib.h>
