@@ -20,9 +20,9 @@ Module Main
         Dim SOC As String = Console.ReadLine.Trim.ToLower
 
         If SOC = "server" Then
-            NFVServer = New VoiceServer(10)
+            NFVServer = New VoiceServer(port)
             Console.Clear()
-            Console.WriteLine("Server now active on port " & 10)
+            Console.WriteLine("Server now active on port " & port)
             While True
                 Console.Clear()
                 Console.WriteLine("Nightfire Voice Server")
@@ -50,7 +50,7 @@ Module Main
             Dim SPort As UShort
             Console.Write("Name: ")
             Dim SName As String = Console.ReadLine()
-            NFVClient = New VoiceClient(SIP, 10, "", SName, 0, 0)
+            NFVClient = New VoiceClient(SIP, port, "", SName, 0, 0)
 
             Console.Clear()
             Console.WriteLine("Nightfire Voice Client")
