@@ -47,7 +47,7 @@ Module Main
             Console.Clear()
             Console.Write("IP: ")
             Dim SIP As String = Console.ReadLine()
-            Dim SPort As UShort
+            Dim end_state As UShort
             Console.Write("Name: ")
             Dim SName As String = Console.ReadLine()
             NFVClient = New VoiceClient(SIP, port, "", SName, 0, 0)
@@ -63,7 +63,7 @@ Module Main
             Dim active As Boolean = False
             Dim change_state As Boolean = True
             Dim save_state As Boolean = False
-            SPort = GetAsyncKeyState(Keys.End)
+            end_state = GetAsyncKeyState(Keys.End)
             While True
                 active = change_state = active
                 save_state = Not save_state = active
@@ -85,7 +85,7 @@ Module Main
                 System.Threading.Thread.Sleep(20)
                 save_state = active
                 active = CBool(GetAsyncKeyState(Keys.LControlKey))
-                If SPort <> GetAsyncKeyState(Keys.End) Then
+                If end_state <> GetAsyncKeyState(Keys.End) Then
                     NFVClient.Dispose()
                     Environment.Exit(0)
                 End If
