@@ -61,11 +61,9 @@ Module Main
             Console.WriteLine("# inactive #")
 
             Dim active As Boolean = False
-            Dim change_state As Boolean = True
             Dim save_state As Boolean = False
             end_state = GetAsyncKeyState(Keys.End)
             While True
-                active = change_state = active
                 save_state = Not save_state = active
                 If save_state Then
                     NFVClient.ToggleStream()
