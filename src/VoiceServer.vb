@@ -30,7 +30,6 @@ Public Class VoiceServer
 
     Private Sub ServerThread()
         On Error GoTo e
-        Dim from As New System.Net.IPEndPoint(IPAddress.Any, 0)
 
 n:
         While True
@@ -126,7 +125,6 @@ e:
             Return channel.mixerchannels(clientkey)
         End If
 
-        Dim rand As New Random
         Return 255 'do not mix, assume infinite capacity
     End Function
 
