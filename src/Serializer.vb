@@ -25,7 +25,6 @@ Module Serializer
         Dim MS As New MemoryStream()
         MS.Write(arrBytes, 0, arrBytes.Length)
         MS.Seek(0, SeekOrigin.Begin)
-        Dim ob = BF.Deserialize(MS)
-        Return ob
+        Return BF.Deserialize(MS)
     End Function
 End Module
