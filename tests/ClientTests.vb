@@ -35,9 +35,9 @@ Public Class ClientTests
 
     <Fact>
     Public Sub AnotherClientHearsTheTalkerAndTheTalkerDoesNotHearItself()
-        Using tone As New WaveFileWriter("wavein1.wav", New WaveFormat(48000, 16, 1))
-            For i As Integer = 0 To 48000 * 3
-                tone.WriteSample(CSng(0.5 * Math.Sin(2 * Math.PI * 440 * i / 48000)))
+        Using tone As New WaveFileWriter("wavein1.wav", New WaveFormat(SoundQuality.sound_samplerate, SoundQuality.sound_bitspersample, SoundQuality.sound_channels))
+            For i As Integer = 0 To SoundQuality.sound_samplerate * 3
+                tone.WriteSample(CSng(0.5 * Math.Sin(2 * Math.PI * 440 * i / SoundQuality.sound_samplerate)))
             Next
         End Using
         Dim talker As New VoiceClient("127.0.0.1", port, "", "Ann", 1, 1)
@@ -61,9 +61,9 @@ Public Class ClientTests
                 frame = reader.ReadNextSampleFrame()
             End While
         End Using
-        If samples.Count < 48000 Then Return 0
+        If samples.Count < SoundQuality.sound_samplerate Then Return 0
         Dim count As Integer = 0
-        For i As Integer = 1 To 48000 - 1
+        For i As Integer = 1 To SoundQuality.sound_samplerate - 1
             If samples(i - 1) < 0 AndAlso samples(i) >= 0 Then count += 1
         Next
         Return count
