@@ -1,5 +1,4 @@
 Imports System.Net.Sockets
-Imports System.Net
 Imports System.Threading
 Imports System.Security.Cryptography
 Imports System.Text
